@@ -87,7 +87,7 @@ Public Class NumLines
                     UpdatePoint(pt_list)
                     ' The polyline is added to the file only when the first point is accepted, so
                     ' an early exit leaves nothing behind.
-                    If FirstPoint Then
+                    If FirstPoint And Not removed Then
                         pline.Add(current_pt.X, current_pt.Y, 0)
                         CamBamUI.MainUI.ActiveView.CADFile.Add(pline)
                         FirstPoint = False
