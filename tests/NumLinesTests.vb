@@ -101,7 +101,7 @@ Public Class NumLinesTests
     <Fact>
     Public Sub CloseClosesTheLineAndEndsTheDrawing()
         Assert.Equal("closed (0,0) (10,0) (10,5) (10,10)", Line(Draw("0,0", "10;0", "@0,5", "5<90", "C")))
-            End Sub
+    End Sub
 
     <Fact>
     Public Sub MouseClickGivesTheVertexAndEscapeEndsTheDrawing()
