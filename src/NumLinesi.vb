@@ -63,6 +63,8 @@ Public Class NumLines
             absolute = True
             previous_pt.X = 0
             previous_pt.Y = 0
+            current_pt.X = 0
+            current_pt.Y = 0
             FirstPoint = True
             removed = False
             cmd_string = ""
@@ -346,18 +348,19 @@ Public Class NumLines
             finished = True
         End Sub
         Public Shared Function GetCommand(ByVal info As String) As String
-            Dim newPromptDialog As New PromptDialog
+            Using newPromptDialog As New PromptDialog
 
-            newPromptDialog.TextValue.Text = ""
-            newPromptDialog.PromptLabel.Text = TextTranslation.Translate("Command: ")
-            newPromptDialog.ValueDescription.Text = info
-            Dim Result As String = newPromptDialog.ShowDialog
+                newPromptDialog.TextValue.Text = ""
+                newPromptDialog.PromptLabel.Text = TextTranslation.Translate("Command: ")
+                newPromptDialog.ValueDescription.Text = info
+                Dim Result As String = newPromptDialog.ShowDialog
 
-            ' CStr of a DialogResult is its number, and 2 is DialogResult.Cancel. The empty string
-            ' makes Str_to_Point return False, so Cancel ends the drawing.
-            If Result = "2" Then 'dialog cancel button clicked 
-                Return "" ' in case the user wants to give up.
-            End If
-            Return newPromptDialog.TextValue.Text
+                ' CStr of a DialogResult is its number, and 2 is DialogResult.Cancel. The empty string
+                ' makes Str_to_Point return False, so Cancel ends the drawing.
+                If Result = "2" Then 'dialog cancel button clicked 
+                    Return "" ' in case the user wants to give up.
+                End If
+                Return newPromptDialog.TextValue.Text
+            End Using
         End Function
     End Class
