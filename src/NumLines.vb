@@ -353,11 +353,9 @@ Public Class NumLines
                 newPromptDialog.TextValue.Text = ""
                 newPromptDialog.PromptLabel.Text = TextTranslation.Translate("Command: ")
                 newPromptDialog.ValueDescription.Text = info
-                Dim Result As String = newPromptDialog.ShowDialog
 
-                ' CStr of a DialogResult is its number, and 2 is DialogResult.Cancel. The empty string
-                ' makes Str_to_Point return False, so Cancel ends the drawing.
-                If Result = "2" Then 'dialog cancel button clicked 
+                ' The empty string makes Str_to_Point return False, so Cancel ends the drawing.
+                If newPromptDialog.ShowDialog = DialogResult.Cancel Then 'dialog cancel button clicked 
                     Return "" ' in case the user wants to give up.
                 End If
                 Return newPromptDialog.TextValue.Text
